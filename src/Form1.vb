@@ -554,7 +554,9 @@ Partial Public Class Form1
 
         Line = ""
         Try
-            RxBuffer = RxBuffer & SerialPort1.ReadExisting
+            ' Under Mono, ReadExisting waits for data when none is buffered, so it is called only
+            ' when bytes are waiting.
+            If SerialPort1.BytesToRead > 0 Then RxBuffer = RxBuffer & SerialPort1.ReadExisting
             CRLFPosition = InStr(RxBuffer, vbLf, CompareMethod.Text)
             If (CRLFPosition >= 2) Then
                 ' Lines are assumed to end in CR LF, so the character before the LF is dropped
