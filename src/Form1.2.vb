@@ -503,7 +503,7 @@ Partial Public Class Form1
                 ' multiple of 128, so the last block never indexes past its end.
                 XmodemBlock(M) = Data(Address)
                 Address += 1
-                Checksum = Checksum Xor (XmodemBlock(M) << 8)
+                Checksum = Checksum Xor (CInt(XmodemBlock(M)) << 8)
                 For N As Byte = 0 To 7
                     If Checksum And &H8000 Then
                         Checksum = (Checksum << 1) Xor &H1021

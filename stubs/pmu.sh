@@ -20,5 +20,6 @@ export LD_PRELOAD="$here/bin/ptyfix.so"
 mono "$here/bin/PmuStandIn/PmuStandIn.exe" "$here/bin/pmu-device" "$PMU_IMAGE" &
 pmu_pid=$!
 trap 'kill $pmu_pid $socat_pid 2>/dev/null' EXIT
+trap 'exit 143' INT TERM
 sleep 1
 "$@"

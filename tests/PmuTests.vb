@@ -157,6 +157,27 @@ Public Class PmuTests
     End Sub
 
     <Fact>
+    Public Sub FirmwareImageGoesAcrossByXmodem()
+        Using Window = ShowWindow()
+            OpenPort(Window)
+            ' Past 255 blocks, so the block number wraps to 0.
+            Dim Image(&H10000 - 1) As Byte
+            Dim LastAddress As Integer = &H8100
+            For Address As Integer = 0 To LastAddress
+                Image(Address) = CByte(Address * 7 And 255)
+            Next
+            Text.Encoding.ASCII.GetBytes("Telvedor Engineering: 250W Power Management Unit test image" & vbNullChar).CopyTo(Image, &H100)
+            ' As Button2_Click does after the file dialog and its confirmation.
+            Window.ToolStripProgressBar1.Maximum = CInt(LastAddress >> 7) + 1
+            Window.Timer1.Enabled = False
+            Window.SerialPort1.DiscardInBuffer()
+            Window.SerialPort1.WriteLine("Reset")
+            Assert.True(CallPrivate(Window, "XmodemSend", Image, LastAddress))
+            Assert.Equal(Image.Take((LastAddress \ 128 + 1) * 128), IO.File.ReadAllBytes(Environment.GetEnvironmentVariable("PMU_IMAGE")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ClosingTheWindowClosesThePort()
         Dim Window = ShowWindow()
         OpenPort(Window)
