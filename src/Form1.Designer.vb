@@ -528,7 +528,7 @@ Partial Class Form1
         Me.GroupBox18.Controls.Add(Me.TrackBar8)
         Me.GroupBox3.Enabled = False
         Me.GroupBox3.Text = "Engine starter"
-        Me.GroupBox3.Location = New Point(380, 28)
+        Me.GroupBox3.Location = New Point(10, 284)
         Me.GroupBox3.Size = New Size(200, 60)
         Me.Button7.Text = "Start"
         Me.Button7.Location = New Point(10, 24)
@@ -538,7 +538,7 @@ Partial Class Form1
         Me.Button6.Size = New Size(75, 23)
         Me.GroupBox3.Controls.AddRange(New Control() {Me.Button7, Me.Button6})
         Me.Panel4.Enabled = False
-        Me.Panel4.Location = New Point(380, 104)
+        Me.Panel4.Location = New Point(220, 308)
         Me.Panel4.Size = New Size(220, 26)
         Me.CheckBox24.Text = "Generator"
         Me.CheckBox24.Tag = "Gen"
