@@ -41,13 +41,13 @@ Public Class RuleTests
     Public Sub BatteryScaleFollowsTheLargerEnergy()
         Using Window = ShowWindow()
             ' Widening, then narrowing from the widest scale, then widening from the narrowest.
-            For Each Step_ In {Tuple.Create("Eba=4500", 10000, "+10"), Tuple.Create("Eba=20000", 100000, "+100"), _
+            For Each Expected In {Tuple.Create("Eba=4500", 10000, "+10"), Tuple.Create("Eba=20000", 100000, "+100"), _
                                Tuple.Create("Eba=50", 100, "+100"), Tuple.Create("Eba=-500", 1000, "+1000")}
-                Parse(Window, Step_.Item1)
-                Assert.Equal(Step_.Item2, Window.TrackBar2.Maximum)
-                Assert.Equal(Step_.Item2, Window.TrackBar3.Maximum)
+                Parse(Window, Expected.Item1)
+                Assert.Equal(Expected.Item2, Window.TrackBar2.Maximum)
+                Assert.Equal(Expected.Item2, Window.TrackBar3.Maximum)
                 Assert.Equal(CInt(Window.Label64.Text), Window.TrackBar2.Value)
-                Assert.Equal(Step_.Item3, Window.Label63.Text)
+                Assert.Equal(Expected.Item3, Window.Label63.Text)
             Next
             Assert.Equal("mAH", Window.Label66.Text)
             Parse(Window, "Ebb=20")
