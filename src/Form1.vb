@@ -558,12 +558,12 @@ Partial Public Class Form1
             ' when bytes are waiting.
             If SerialPort1.BytesToRead > 0 Then RxBuffer = RxBuffer & SerialPort1.ReadExisting
             CRLFPosition = InStr(RxBuffer, vbLf, CompareMethod.Text)
-            If (CRLFPosition >= 2) Then
+            If (CRLFPosition >= 1) Then
                 ' Lines are assumed to end in CR LF, so the character before the LF is dropped
                 ' along with it. For example, "Va=13.8" & vbCrLf & "Vs=" has its LF at position 9,
-                ' which gives Line "Va=13.8" and leaves "Vs=" buffered. A bare CR LF gives "",
-                ' which callers cannot tell apart from "no line yet".
-                Line = Mid(RxBuffer, 1, CRLFPosition - 2)
+                ' which gives Line "Va=13.8" and leaves "Vs=" buffered. A bare CR LF, or an LF
+                ' at the start, gives "", which callers cannot tell apart from "no line yet".
+                Line = Mid(RxBuffer, 1, Math.Max(CRLFPosition - 2, 0))
                 RxBuffer = Mid(RxBuffer, CRLFPosition + 1)
             End If
         Catch ex As Exception

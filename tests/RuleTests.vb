@@ -86,6 +86,10 @@ Public Class RuleTests
             RxBuffer.SetValue(Window, "Va=13.8" & vbCrLf & "Vs=")
             Assert.Equal("Va=13.8", CallPrivate(Window, "GetLine"))
             Assert.StartsWith("Vs=", CStr(RxBuffer.GetValue(Window)))
+            ' A port opened just after a line's CR leaves its LF first in the buffer.
+            RxBuffer.SetValue(Window, vbLf & "Va=13.8" & vbCrLf)
+            CallPrivate(Window, "GetLine")
+            Assert.Equal("Va=13.8", CallPrivate(Window, "GetLine"))
         End Using
     End Sub
 
