@@ -173,7 +173,7 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Public Sub GetESMStatus(ByVal ByteString As String)
+    Public Sub DisplayESMStatus(ByVal ByteString As String)
         Dim StatusByte As Integer
         If Integer.TryParse(ByteString, StatusByte) Then
             ' Enable switches only when ESM is ready

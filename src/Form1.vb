@@ -714,7 +714,7 @@ Partial Public Class Form1
                         Case "R0="
                             DisplayStatusFlags(Mid(Setting, Index + 1, 3))
                         Case "R1="
-                            GetESMStatus(Mid(Setting, Index + 1, 3))
+                            DisplayESMStatus(Mid(Setting, Index + 1, 3))
                     End Select
                 Next
         End Select
