@@ -198,7 +198,6 @@ Partial Public Class Form1
         Dim Parameter As String
         Dim Partcode As String
         Dim ValueToStore As String
-        Dim NumericUpDownControl As NumericUpDown
         Dim Index As Integer
         Dim ResultsFound As Integer
         Dim ByteValue As Byte
@@ -216,49 +215,40 @@ Partial Public Class Form1
             Partcode = Mid(Parameter, 1, InStr(Parameter, "=", CompareMethod.Text))
             Select Case (Partcode)
                 Case "Va="
-                    NumericUpDownControl = NumericUpDown1
                     ValueToStore = Mid(Parameter, 4, 4)
-                    ResultsFound = ResultsFound + RangeCheckNumericUpDown(ValueToStore, NumericUpDownControl)
+                    ResultsFound = ResultsFound + RangeCheckNumericUpDown(ValueToStore, NumericUpDown1)
 
                 Case "Vp="
-                    NumericUpDownControl = NumericUpDown2
                     ValueToStore = Mid(Parameter, 4, 4)
-                    ResultsFound = ResultsFound + RangeCheckNumericUpDown(ValueToStore, NumericUpDownControl)
+                    ResultsFound = ResultsFound + RangeCheckNumericUpDown(ValueToStore, NumericUpDown2)
 
                 Case "Vs="
-                    NumericUpDownControl = NumericUpDown3
                     ValueToStore = Mid(Parameter, 4, 4)
-                    ResultsFound = ResultsFound + RangeCheckNumericUpDown(ValueToStore, NumericUpDownControl)
+                    ResultsFound = ResultsFound + RangeCheckNumericUpDown(ValueToStore, NumericUpDown3)
 
                 Case "Vb="
-                    NumericUpDownControl = NumericUpDown4
                     ValueToStore = Mid(Parameter, 4, 4)
-                    ResultsFound = ResultsFound + RangeCheckNumericUpDown(ValueToStore, NumericUpDownControl)
+                    ResultsFound = ResultsFound + RangeCheckNumericUpDown(ValueToStore, NumericUpDown4)
 
                 Case "Pp="
-                    NumericUpDownControl = NumericUpDown5
                     ValueToStore = Mid(Parameter, 4, 4)
-                    ResultsFound = ResultsFound + RangeCheckNumericUpDown(ValueToStore, NumericUpDownControl)
+                    ResultsFound = ResultsFound + RangeCheckNumericUpDown(ValueToStore, NumericUpDown5)
 
                 Case "T0="
-                    NumericUpDownControl = NumericUpDown6
                     ValueToStore = Mid(Parameter, 4, 3)
-                    ResultsFound = ResultsFound + RangeCheckNumericUpDown(ValueToStore, NumericUpDownControl)
+                    ResultsFound = ResultsFound + RangeCheckNumericUpDown(ValueToStore, NumericUpDown6)
 
                 Case "Tu="
-                    NumericUpDownControl = NumericUpDown7
                     ValueToStore = Mid(Parameter, 4, 3)
-                    ResultsFound = ResultsFound + RangeCheckNumericUpDown(ValueToStore, NumericUpDownControl)
+                    ResultsFound = ResultsFound + RangeCheckNumericUpDown(ValueToStore, NumericUpDown7)
 
                 Case "CT="
-                    NumericUpDownControl = NumericUpDown8
                     ValueToStore = Mid(Parameter, 4, 4)
-                    ResultsFound = ResultsFound + RangeCheckNumericUpDown(ValueToStore, NumericUpDownControl)
+                    ResultsFound = ResultsFound + RangeCheckNumericUpDown(ValueToStore, NumericUpDown8)
 
                 Case "Ca="
-                    NumericUpDownControl = NumericUpDown9
                     ValueToStore = Mid(Parameter, 4, 5)
-                    ResultsFound = ResultsFound + RangeCheckNumericUpDown(ValueToStore, NumericUpDownControl)
+                    ResultsFound = ResultsFound + RangeCheckNumericUpDown(ValueToStore, NumericUpDown9)
 
                 Case "S0="
                     ' Only bits 0 to 6 are shown. A value outside 0 to 255 or non-numeric fails
@@ -416,7 +406,6 @@ Partial Public Class Form1
         Dim Parameter As String
         Dim Partcode As String
         Dim ParameterValue As String
-        Dim NumericUpDownControl As NumericUpDown
         Dim ResultsMatched As Integer
         Dim ByteValue As Byte
 
@@ -427,49 +416,40 @@ Partial Public Class Form1
             Partcode = Mid(Parameter, 1, InStr(Parameter, "=", CompareMethod.Text))
             Select Case (Partcode)
                 Case "Va="
-                    NumericUpDownControl = NumericUpDown1
                     ParameterValue = Mid(Parameter, 4, 4)
-                    ResultsMatched = ResultsMatched + VerifyNumericUpDown(ParameterValue, NumericUpDownControl)
+                    ResultsMatched = ResultsMatched + VerifyNumericUpDown(ParameterValue, NumericUpDown1)
 
                 Case "Vp="
-                    NumericUpDownControl = NumericUpDown2
                     ParameterValue = Mid(Parameter, 4, 4)
-                    ResultsMatched = ResultsMatched + VerifyNumericUpDown(ParameterValue, NumericUpDownControl)
+                    ResultsMatched = ResultsMatched + VerifyNumericUpDown(ParameterValue, NumericUpDown2)
 
                 Case "Vs="
-                    NumericUpDownControl = NumericUpDown3
                     ParameterValue = Mid(Parameter, 4, 4)
-                    ResultsMatched = ResultsMatched + VerifyNumericUpDown(ParameterValue, NumericUpDownControl)
+                    ResultsMatched = ResultsMatched + VerifyNumericUpDown(ParameterValue, NumericUpDown3)
 
                 Case "Vb="
-                    NumericUpDownControl = NumericUpDown4
                     ParameterValue = Mid(Parameter, 4, 4)
-                    ResultsMatched = ResultsMatched + VerifyNumericUpDown(ParameterValue, NumericUpDownControl)
+                    ResultsMatched = ResultsMatched + VerifyNumericUpDown(ParameterValue, NumericUpDown4)
 
                 Case "Pp="
-                    NumericUpDownControl = NumericUpDown5
                     ParameterValue = Mid(Parameter, 4, 4)
-                    ResultsMatched = ResultsMatched + VerifyNumericUpDown(ParameterValue, NumericUpDownControl)
+                    ResultsMatched = ResultsMatched + VerifyNumericUpDown(ParameterValue, NumericUpDown5)
 
                 Case "T0="
-                    NumericUpDownControl = NumericUpDown6
                     ParameterValue = Mid(Parameter, 4, 3)
-                    ResultsMatched = ResultsMatched + VerifyNumericUpDown(ParameterValue, NumericUpDownControl)
+                    ResultsMatched = ResultsMatched + VerifyNumericUpDown(ParameterValue, NumericUpDown6)
 
                 Case "Tu="
-                    NumericUpDownControl = NumericUpDown7
                     ParameterValue = Mid(Parameter, 4, 3)
-                    ResultsMatched = ResultsMatched + VerifyNumericUpDown(ParameterValue, NumericUpDownControl)
+                    ResultsMatched = ResultsMatched + VerifyNumericUpDown(ParameterValue, NumericUpDown7)
 
                 Case "CT="
-                    NumericUpDownControl = NumericUpDown8
                     ParameterValue = Mid(Parameter, 4, 4)
-                    ResultsMatched = ResultsMatched + VerifyNumericUpDown(ParameterValue, NumericUpDownControl)
+                    ResultsMatched = ResultsMatched + VerifyNumericUpDown(ParameterValue, NumericUpDown8)
 
                 Case "Ca="
-                    NumericUpDownControl = NumericUpDown9
                     ParameterValue = Mid(Parameter, 4, 5)
-                    ResultsMatched = ResultsMatched + VerifyNumericUpDown(ParameterValue, NumericUpDownControl)
+                    ResultsMatched = ResultsMatched + VerifyNumericUpDown(ParameterValue, NumericUpDown9)
 
                 Case "S0="
                     If Byte.TryParse(Mid(Parameter, 4, 3), ByteValue) Then
