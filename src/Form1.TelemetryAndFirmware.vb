@@ -431,7 +431,7 @@ Partial Public Class Form1
                 ToolStripProgressBar1.Value = 0
                 ' One step per 128-byte block: last address 8191 gives (8191 >> 7) + 1 = 64. This
                 ' matches the Value that XmodemSend sets for block starts 0 through 8064.
-                ToolStripProgressBar1.Maximum = CInt(Address >> 7) + 1
+                ToolStripProgressBar1.Maximum = (Address >> 7) + 1
                 ToolStripProgressBar1.Visible = True
                 Try
 
@@ -493,7 +493,7 @@ Partial Public Class Form1
         ' Blocks continue until Address passes LastAddress. With LastAddress 200, blocks cover
         ' 0-127 and 128-255, then Address is 256 and sending stops.
         Do
-            ToolStripProgressBar1.Value = CInt(Address >> 7) + 1
+            ToolStripProgressBar1.Value = (Address >> 7) + 1
 
             ' Calculate checksum and copy data into Xmodem block
             Checksum = 0   ' CCITT implementation
