@@ -1,4 +1,4 @@
-''' <summary>The jobs that talk to the unit, each against the PMU stand-in on /dev/ttyUSB0.</summary>
+''' <summary>The program's work with the unit, each part tested against the PMU stand-in on /dev/ttyUSB0.</summary>
 Public Class PmuTests
 
     <Fact>
