@@ -368,7 +368,7 @@ Partial Public Class Form1
                     ' Intel HEX rule: all bytes of a record, including its final checksum byte,
                     ' sum to zero modulo 256. The loop starts at 2 to skip the ':'. An empty line
                     ' passes with a sum of 0 and matches no record type below.
-                    If (CheckSum And (2 ^ 8 - 1)) <> 0 Then
+                    If (CheckSum And &HFF) <> 0 Then
                         MessageBox.Show("Hex file corrupt.", "File Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                         Exit Sub
                     End If
@@ -526,8 +526,8 @@ Partial Public Class Form1
             XmodemBlock(2) = Not (XmodemBlock(1))
 
             ' Append checksum
-            XmodemBlock(131) = CByte((Checksum >> 8) And (2 ^ 8 - 1))
-            XmodemBlock(132) = CByte(Checksum And (2 ^ 8 - 1))
+            XmodemBlock(131) = CByte((Checksum >> 8) And &HFF)
+            XmodemBlock(132) = CByte(Checksum And &HFF)
 
             ' Send block
             Retries = 0
